@@ -1,7 +1,8 @@
 ' Stand-in for the System.IO.Ports.SerialPort members that Mono lacks: ReceivedBytesThreshold
 ' (throws NotImplementedException), DataReceived (never raised), Read of no bytes (waits for data
 ' instead of returning 0) and Open, which always sets the DTR and RTS lines and so fails with
-' "Inappropriate ioctl for device" on a pseudo-terminal, the stand-in radio's port. Form1.SerialPort1 is made from this class; every other member is Mono's.
+' "Inappropriate ioctl for device" on a pseudo-terminal, the stand-in radio's port.
+' Form1.SerialPort1 is made from this class; every other member is Mono's.
 Imports System.IO.Ports
 Imports System.Reflection
 Public Class MonoSerialPort
