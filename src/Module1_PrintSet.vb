@@ -43,6 +43,8 @@ Module Module1_PrintSet
 
     '声明用到的变量。
     Public hHook As Integer
+    ' Keeps the callback's delegate alive while the hook is set, so the collector can't free it.
+    Private HookProc As WinProc1
 
     ''' <summary>
     ''' CBT hook callback. On HCBT_ACTIVATE, wParam is the window being activated, here the message
@@ -86,7 +88,8 @@ Module Module1_PrintSet
         dwThreadId = GetCurrentThreadId()
         ' The hook is set on this thread just before MsgBox so the box's activation reaches
         ' WinProc2. hHook is kept in the module so the callback can remove it.
-        hHook = SetWindowsHookEx(WH_CBT, AddressOf WinProc2, hInst, dwThreadId)
+        HookProc = AddressOf WinProc2
+        hHook = SetWindowsHookEx(WH_CBT, HookProc, hInst, dwThreadId)
         Temp = MsgBox(A, B)
         ShowCenteredMsgBox = Temp
     End Function

@@ -196,7 +196,7 @@ Module Module1_UartAgreememt
         Else
             Erase RRW
             ReDim RRW(Form1.SerialPort1.BytesToRead - 1)
-            Form1.SerialPort1.Read(RRW, 0, Form1.SerialPort1.BytesToRead)
+            Form1.SerialPort1.Read(RRW, 0, RRW.Length)
             Form1.SerialPort1.DiscardOutBuffer()
             Form1.SerialPort1.DiscardInBuffer()
             Form1.SerialPort1.Write(Controlbuf2, 0, 1)
@@ -209,7 +209,7 @@ Module Module1_UartAgreememt
             Else
                 Erase RRW
                 ReDim RRW(Form1.SerialPort1.BytesToRead - 1)
-                Form1.SerialPort1.Read(RRW, 0, Form1.SerialPort1.BytesToRead)
+                Form1.SerialPort1.Read(RRW, 0, RRW.Length)
                 I = UBound(RRW)
                 If RRW(0) = 6 Then
                     SendStart = True
@@ -232,7 +232,7 @@ Module Module1_UartAgreememt
                     Dim ASCII_RRW As String
                     Erase RRW
                     ReDim RRW(Form1.SerialPort1.BytesToRead - 1)
-                    Form1.SerialPort1.Read(RRW, 0, Form1.SerialPort1.BytesToRead)
+                    Form1.SerialPort1.Read(RRW, 0, RRW.Length)
                     ASCII_RRW = ""
                     For I = 0 To UBound(RRW)
                         ASCII_RRW = Replace(ASCII_RRW & MCodeREAD(RRW(I)), " ", "")
@@ -265,7 +265,7 @@ SendEnd:
         End Try
         If Connect() Then
             blnResult = True
-            SendStart()
+            If Not SendStart() Then PassWordFlag = False
             If PassWordFlag = False Then
                 ShowCenteredMsgBox(LangStr(1422), 6)
                 Form2.Close()
@@ -348,7 +348,7 @@ SendEnd:
         Else
             Erase RRW
             ReDim RRW(Form1.SerialPort1.BytesToRead - 1)
-            Form1.SerialPort1.Read(RRW, 0, Form1.SerialPort1.BytesToRead)
+            Form1.SerialPort1.Read(RRW, 0, RRW.Length)
             If RRW(0) = 6 Then
             Else
                 Return False
@@ -409,7 +409,7 @@ SendEnd:
         Else
             Erase RRW
             ReDim RRW(Form1.SerialPort1.BytesToRead - 1)
-            Form1.SerialPort1.Read(RRW, 0, Form1.SerialPort1.BytesToRead)
+            Form1.SerialPort1.Read(RRW, 0, RRW.Length)
             If RRW(0) = 6 Then
             Else
                 Return False
@@ -472,7 +472,7 @@ SendEnd:
                 Else
                     Dim RCNNT() As Byte
                     ReDim RCNNT(Form1.SerialPort1.BytesToRead - 1)
-                    Form1.SerialPort1.Read(RCNNT, 0, Form1.SerialPort1.BytesToRead)
+                    Form1.SerialPort1.Read(RCNNT, 0, RCNNT.Length)
                     If RCNNT(0) = 6 Then
                     Else
                         Return False

@@ -174,6 +174,13 @@ Public Class Tests
         Assert.Equal({"Write done"}, Run(f.WriteButton))
         Assert.Equal({"", ""}, {f.TextBox1.Text, f.TextBox2.Text})
         Assert.All(IO.File.ReadAllBytes(MemFile).Skip(17 * 13).Take(8), Sub(b) Assert.Equal(&HFF, b))
+
+        ' A radio that refuses the start (15 for 06) but takes every block gets nothing written.
+        Dim refusing As String = IO.Path.Combine(Here, "refusing.sh")
+        IO.File.WriteAllText(refusing, "r() { dd bs=1 count=$1 of=/dev/null status=none; }; r 8; printf '\006'; r 1; printf 12345678; r 1; printf '\025'; " &
+                                       "r 1; printf '\006'; for i in $(seq 18); do r 17; printf '\006'; done; cat >/dev/null")
+        StartRadio(Nothing, "sh " & refusing)
+        Assert.Equal({"Wrong password"}, Run(f.WriteButton))
     End Sub
 
     <Fact>
