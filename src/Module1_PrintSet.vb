@@ -83,14 +83,12 @@ Module Module1_PrintSet
     Public Function ShowCenteredMsgBox(A As String, B As Integer) As Integer
         Dim hInst As Integer
         Dim dwThreadId As Integer
-        Dim Temp As Integer
         hInst = GetWindowLong(Form1.Handle, GWL_HINSTANCE)
         dwThreadId = GetCurrentThreadId()
         ' The hook is set on this thread just before MsgBox so the box's activation reaches
         ' WinProc2. hHook is kept in the module so the callback can remove it.
         HookProc = AddressOf WinProc2
         hHook = SetWindowsHookEx(WH_CBT, HookProc, hInst, dwThreadId)
-        Temp = MsgBox(A, B)
-        ShowCenteredMsgBox = Temp
+        ShowCenteredMsgBox = MsgBox(A, B)
     End Function
 End Module

@@ -1,5 +1,5 @@
 Imports System.IO.Ports
-Module Module1_UartAgreememt
+Module Module1_UartAgreement
     Public TIMEREAD As Int64
     Public MSCOMMFlag As Boolean
     Public APt As RadioButton
@@ -40,7 +40,6 @@ Module Module1_UartAgreememt
     End Sub
     Sub Set_comport()
         Dim Port As RadioButton
-        Dim Port_Name As String
         For Each Port In Form3.GroupBox1.Controls
             ' When several are checked the last one wins; with none checked, COMStatus keeps its
             ' old text.
@@ -54,11 +53,10 @@ Module Module1_UartAgreememt
         TIMEREAD = 400000
         Dim R1, R2, R3, R4, R5, R6, R7 As String
         Dim Control7(6) As String
-        Dim B1, B2, B3, B4, B5, B6 As String
+        Dim B1 As String
         Dim I, j As Integer
         Dim Des As String
         Dim S1 As String
-        Dim ChkSum As String
         Dim XXX As Integer
         B1 = "T339RAM"
         For I = 0 To 6
@@ -168,19 +166,12 @@ Module Module1_UartAgreememt
     End Function
     Public Function SendStart() As Boolean
         Dim I As Integer
-        Dim ChkSum As String
         Dim For_loop_value As Long
-        Dim Controlbuf(6) As Byte
         Dim Controlbuf1(0) As Byte
         Dim Controlbuf2(0) As Byte
         Dim Controlbuf3(0) As Byte
-        Dim Controlbuf4(3) As Byte
         MiMa = True
         SendStart = True
-        ChkSum = ""
-        For I = 0 To 6
-            Controlbuf(I) = WriteBuf(1, I)
-        Next I
         Controlbuf1(0) = WriteBuf(2, 0)
         Controlbuf2(0) = WriteBuf(3, 0)
         Controlbuf3(0) = WriteBuf(4, 0)
@@ -210,7 +201,6 @@ Module Module1_UartAgreememt
                 Erase RRW
                 ReDim RRW(Form1.SerialPort1.BytesToRead - 1)
                 Form1.SerialPort1.Read(RRW, 0, RRW.Length)
-                I = UBound(RRW)
                 If RRW(0) = 6 Then
                     SendStart = True
                 Else
@@ -251,8 +241,6 @@ SendEnd:
     End Function
     Sub Read_Comport(RorW As Boolean)
         Dim blnResult As Boolean
-        Dim blnFlag As Boolean
-        blnFlag = True
         blnResult = False
         Form1.SerialPort1.PortName = Form1.COMStatus.Text
         UART_Init()
@@ -272,8 +260,6 @@ SendEnd:
                 Form1.SerialPort1.Close()
                 Form2.Button1.Enabled = True
                 Exit Sub
-            ElseIf PassWordFlag = blnFlag Then
-
             End If
 
             ' RorW False writes the settings to the device; True reads them back.
@@ -291,7 +277,7 @@ SendEnd:
                 End If
                 Form2.Button1.Enabled = True
                 Form2.Button1.Focus()
-            ElseIf RorW = blnFlag Then
+            Else
                 '读取操作
                 '读取#
                 If ReadFQData(5, 22) Then
@@ -389,7 +375,6 @@ SendEnd:
         Dim Controlbuf(16) As Byte
         WRITEMIMA()
         Dim For_loop_value As Long
-        Dim Controlbuf2(3) As Byte
         Dim Ctr(0) As Byte
         Ctr(0) = 6
         Form2.ProgressBar1.Maximum = B - A + 1
@@ -415,14 +400,13 @@ SendEnd:
                 Return False
             End If
             Dim S As String
-            Dim Tempa, I1 As Integer, A1 As Short
+            Dim Tempa As Integer, A1 As Short
             A1 = -1
 
             ' Builds the 4-byte header for each of the 18 blocks: 57, address high, address low,
             ' 0D. The address steps by 13, like the read commands.
             For I = 0 To 233 Step 13
                 S = HEXss(I \ 256) + HEXss(I Mod 256)
-                I1 = I \ 13
                 S = Replace(S, " ", "")
                 A1 += 1
                 '填前4字节
@@ -452,7 +436,6 @@ SendEnd:
             Next K
             ' A and B are block indexes, so they must lie within 0 to 17, the rows filled above.
             For Tempa1 = A To B
-                Dim For_loop_valueA As Int32
                 For I = 0 To 16
                     Controlbuf(I) = Write13buf(Tempa1, I)
                 Next I
@@ -465,8 +448,7 @@ SendEnd:
                 ' with 06 before the next one is sent.
                 Do
                     For_loop_value = For_loop_value + 1
-                    For_loop_valueA = Form1.SerialPort1.BytesToRead
-                Loop While For_loop_value <= TIMEREAD And For_loop_valueA <> 1
+                Loop While For_loop_value <= TIMEREAD And Form1.SerialPort1.BytesToRead <> 1
                 If For_loop_value > TIMEREAD Then
                     Return False
                 Else
