@@ -13,51 +13,51 @@ Module Module1_Read_Write
     Public MIMACLEAR As Boolean = False
     Sub ReadToLoad()
         Dim i, V1 As Integer
-        Dim TMP1, TMP2 As String
-        Dim TMP3, TMP4 As String
-        Dim TMP5 As Byte
+        Dim RxFq, TxFq As String
+        Dim TxTone, RxTone As String
+        Dim Decrypted As Byte
         For i = 0 To Form1.DGV.Rows.Count - 1 'DGV不可以 像TEXTBOX 或SELECT.那樣 可以 搞成數組
             ' Each frequency is stored low byte first in bytes 4-7, so the bytes are joined in
             ' reverse. Bytes 00,2D,31,01 give "01312D00" = 20000000, and /100000 = 200.00000.
-            TMP1 = NUMtoHEX(ReadData(i + 5, 7)) & NUMtoHEX(ReadData(i + 5, 6)) & NUMtoHEX(ReadData(i + 5, 5)) & NUMtoHEX(ReadData(i + 5, 4))
-            TMP2 = NUMtoHEX(ReadData(i + 5, 11)) & NUMtoHEX(ReadData(i + 5, 10)) & NUMtoHEX(ReadData(i + 5, 9)) & NUMtoHEX(ReadData(i + 5, 8))
-            ' Bit 1 of byte 16 gives TMP5 as 0 or 1. When it is nonzero the tone codes are
+            RxFq = NUMtoHEX(ReadData(i + 5, 7)) & NUMtoHEX(ReadData(i + 5, 6)) & NUMtoHEX(ReadData(i + 5, 5)) & NUMtoHEX(ReadData(i + 5, 4))
+            TxFq = NUMtoHEX(ReadData(i + 5, 11)) & NUMtoHEX(ReadData(i + 5, 10)) & NUMtoHEX(ReadData(i + 5, 9)) & NUMtoHEX(ReadData(i + 5, 8))
+            ' Bit 1 of byte 16 gives Decrypted as 0 or 1. When it is nonzero the tone codes are
             ' decoded; when it is zero the tone cells show the encrypted label.
-            TMP5 = (ReadData(i + 5, 16) And 2) \ 2 '收發加解密
+            Decrypted = (ReadData(i + 5, 16) And 2) \ 2 '收發加解密
             ' All four bytes at FF leave the receive cell empty. Such a row also gets no tone or
             ' option columns.
-            If TMP1 = "FFFFFFFF" Then
+            If RxFq = "FFFFFFFF" Then
                 Form1.DGV(1, i).Value = Nothing
             Else
-                Dim SS As Single
-                SS = ("&H" & TMP1) / 100000
-                If RXFQMin <= SS And SS <= RXFQMax Then
+                Dim RxMHz As Single
+                RxMHz = ("&H" & RxFq) / 100000
+                If RXFQMin <= RxMHz And RxMHz <= RXFQMax Then
 
                 Else
                     ' The loop exits early only if selecting an index moves RXFQMin/RXFQMax to
-                    ' cover SS. Otherwise the last index stays selected.
+                    ' cover RxMHz. Otherwise the last index stays selected.
                     For V1 = 0 To Com1Max - 1
                         Form1.CB1index = V1
                         Form1.ComboBox1.SelectedIndex = V1
-                        If RXFQMin <= SS And SS <= RXFQMax Then Exit For
+                        If RXFQMin <= RxMHz And RxMHz <= RXFQMax Then Exit For
                     Next
 
                 End If
 
-                Form1.DGV(1, i).Value = Format(("&H" & TMP1) / 100000, "000.00000")
+                Form1.DGV(1, i).Value = Format(("&H" & RxFq) / 100000, "000.00000")
             End If
-            If TMP2 = "FFFFFFFF" Then
+            If TxFq = "FFFFFFFF" Then
                 Form1.DGV(3, i).Value = Nothing
             Else
-                If TMP5 <> 0 Then
-                    Form1.DGV(3, i).Value = Format(("&H" & TMP2) / 100000, "000.00000")
+                If Decrypted <> 0 Then
+                    Form1.DGV(3, i).Value = Format(("&H" & TxFq) / 100000, "000.00000")
                 Else
-                    Dim DD As Double
-                    DD = ("&H" & TMP2) / 100000
-                    ' With TMP5 zero, an in-range transmit frequency shows the receive cell value,
-                    ' not TMP2. An out-of-range one clears columns 3 and 4, with Forminit raised
-                    ' around the clears.
-                    If RXFQMin > DD Or DD > RXFQMax Then
+                    Dim TxMHz As Double
+                    TxMHz = ("&H" & TxFq) / 100000
+                    ' With Decrypted zero, an in-range transmit frequency shows the receive cell
+                    ' value, not TxFq. An out-of-range one clears columns 3 and 4, with Forminit
+                    ' raised around the clears.
+                    If RXFQMin > TxMHz Or TxMHz > RXFQMax Then
                         Forminit = True
                         Form1.DGV(3, i).Value = Nothing
                         Form1.DGV(4, i).Value = Nothing
@@ -73,40 +73,40 @@ Module Module1_Read_Write
             If Form1.DGV(1, i).Value <> Nothing Then
                 ' Tone codes are two bytes, high byte last: bytes 14-15 feed column 4 and bytes
                 ' 12-13 feed column 2.
-                TMP3 = NUMtoHEX(ReadData(i + 5, 15)) & NUMtoHEX(ReadData(i + 5, 14))
-                TMP4 = NUMtoHEX(ReadData(i + 5, 13)) & NUMtoHEX(ReadData(i + 5, 12))
+                TxTone = NUMtoHEX(ReadData(i + 5, 15)) & NUMtoHEX(ReadData(i + 5, 14))
+                RxTone = NUMtoHEX(ReadData(i + 5, 13)) & NUMtoHEX(ReadData(i + 5, 12))
 
-                If TMP5 <> 0 Then '如果 解密時
-                    If TMP4 = "FFFF" Then
+                If Decrypted <> 0 Then '如果 解密時
+                    If RxTone = "FFFF" Then
                         Form1.DGV(2, i).Value = "OFF"
                     Else
                         ' The first hex digit picks the form. "0" reads the digits as decimal
                         ' tenths, so "0885" gives 88.5. "8" and "C" turn the low three hex digits
                         ' into D...N and D...I. Any other digit falls back to tenths.
-                        If Left(TMP4, 1) = "0" Then
-                            TMP4 = Format(Val(TMP4) / 10, "0.0")
-                        ElseIf Left(TMP4, 1) = "8" Then
-                            TMP4 = Replace("D" & TenToEight(Val("&H" & Mid(TMP4, 2, 3))) & "N", " ", "")
-                        ElseIf Left(TMP4, 1) = "C" Then
-                            TMP4 = Replace("D" & TenToEight(Val("&H" & Mid(TMP4, 2, 3))) & "I", " ", "")
+                        If Left(RxTone, 1) = "0" Then
+                            RxTone = Format(Val(RxTone) / 10, "0.0")
+                        ElseIf Left(RxTone, 1) = "8" Then
+                            RxTone = Replace("D" & TenToEight(Val("&H" & Mid(RxTone, 2, 3))) & "N", " ", "")
+                        ElseIf Left(RxTone, 1) = "C" Then
+                            RxTone = Replace("D" & TenToEight(Val("&H" & Mid(RxTone, 2, 3))) & "I", " ", "")
                         Else
-                            TMP4 = Format(Val(TMP4) / 10, "0.0")
+                            RxTone = Format(Val(RxTone) / 10, "0.0")
                         End If
-                        Form1.DGV(2, i).Value = TMP4
+                        Form1.DGV(2, i).Value = RxTone
                     End If
-                    If TMP3 = "FFFF" Then
+                    If TxTone = "FFFF" Then
                         Form1.DGV(4, i).Value = "OFF"
                     Else
-                        If Left(TMP3, 1) = "0" Then
-                            TMP3 = Format(Val(TMP3) / 10, "0.0")
-                        ElseIf Left(TMP3, 1) = "8" Then
-                            TMP3 = Replace("D" & TenToEight(Val("&H" & Mid(TMP3, 2, 3))) & "N", " ", "")
-                        ElseIf Left(TMP3, 1) = "C" Then
-                            TMP3 = Replace("D" & TenToEight(Val("&H" & Mid(TMP3, 2, 3))) & "I", " ", "")
+                        If Left(TxTone, 1) = "0" Then
+                            TxTone = Format(Val(TxTone) / 10, "0.0")
+                        ElseIf Left(TxTone, 1) = "8" Then
+                            TxTone = Replace("D" & TenToEight(Val("&H" & Mid(TxTone, 2, 3))) & "N", " ", "")
+                        ElseIf Left(TxTone, 1) = "C" Then
+                            TxTone = Replace("D" & TenToEight(Val("&H" & Mid(TxTone, 2, 3))) & "I", " ", "")
                         Else
-                            TMP3 = Format(Val(TMP3) / 10, "0.0")
+                            TxTone = Format(Val(TxTone) / 10, "0.0")
                         End If
-                        Form1.DGV(4, i).Value = TMP3
+                        Form1.DGV(4, i).Value = TxTone
                     End If
                 Else
                     If LangFlag = True Then
@@ -120,7 +120,7 @@ Module Module1_Read_Write
 
                 End If
                 ' Each option column takes item 0 or 1 from one bit of byte 16. Bit 1 (mask 2) is
-                ' the flag already read into TMP5.
+                ' the flag already read into Decrypted.
                 Form1.DGV(5, i).Value = Form1.Column6.Items((ReadData(i + 5, 16) And 16) \ 16)
                 Form1.DGV(6, i).Value = Form1.Column7.Items((ReadData(i + 5, 16) And 8) \ 8)
                 Form1.DGV(7, i).Value = Form1.Column8.Items((ReadData(i + 5, 16) And 4) \ 4)
