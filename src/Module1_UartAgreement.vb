@@ -57,7 +57,7 @@ Module Module1_UartAgreement
         Dim I, j As Integer
         Dim Des As String
         Dim S1 As String
-        Dim XXX As Integer
+        Dim LastCode As Integer
         B1 = "T339RAM"
         For I = 0 To 6
             Control7(I) = Mid$(B1, I + 1, 1)
@@ -70,8 +70,8 @@ Module Module1_UartAgreement
         R6 = Hex$(Asc(Control7(5)))
         ' The last handshake byte is the character code plus ReadData(21, 9), wrapped by
         ' subtracting 255, not 256. With 15 added, "M" (77) gives 92, sent as "5C".
-        XXX = Asc(Control7(6)) + ReadData(21, 9)
-        If XXX > 255 Then
+        LastCode = Asc(Control7(6)) + ReadData(21, 9)
+        If LastCode > 255 Then
             R7 = Hex(Asc(Control7(6)) + ReadData(21, 9) - 255)
         Else
             R7 = Hex$(Asc(Control7(6)) + ReadData(21, 9))
@@ -166,7 +166,7 @@ Module Module1_UartAgreement
     End Function
     Public Function SendStart() As Boolean
         Dim I As Integer
-        Dim For_loop_value As Long
+        Dim WaitCount As Long
         Dim Controlbuf1(0) As Byte
         Dim Controlbuf2(0) As Byte
         Dim Controlbuf3(0) As Byte
@@ -178,11 +178,11 @@ Module Module1_UartAgreement
         Form1.SerialPort1.DiscardOutBuffer()
         Form1.SerialPort1.DiscardInBuffer()
         Form1.SerialPort1.Write(Controlbuf1, 0, 1)
-        For_loop_value = 0
+        WaitCount = 0
         Do
-            For_loop_value = For_loop_value + 1
-        Loop While For_loop_value <= TIMEREAD And Form1.SerialPort1.BytesToRead < 8
-        If For_loop_value > TIMEREAD Then
+            WaitCount = WaitCount + 1
+        Loop While WaitCount <= TIMEREAD And Form1.SerialPort1.BytesToRead < 8
+        If WaitCount > TIMEREAD Then
             SendStart = False
         Else
             Erase RRW
@@ -191,11 +191,11 @@ Module Module1_UartAgreement
             Form1.SerialPort1.DiscardOutBuffer()
             Form1.SerialPort1.DiscardInBuffer()
             Form1.SerialPort1.Write(Controlbuf2, 0, 1)
-            For_loop_value = 0
+            WaitCount = 0
             Do
-                For_loop_value = For_loop_value + 1
-            Loop While For_loop_value <= TIMEREAD And Form1.SerialPort1.BytesToRead <> 1
-            If For_loop_value > TIMEREAD Then
+                WaitCount = WaitCount + 1
+            Loop While WaitCount <= TIMEREAD And Form1.SerialPort1.BytesToRead <> 1
+            If WaitCount > TIMEREAD Then
                 SendStart = False
             Else
                 Erase RRW
@@ -210,11 +210,11 @@ Module Module1_UartAgreement
                 Form1.SerialPort1.DiscardOutBuffer()
                 Form1.SerialPort1.DiscardInBuffer()
                 Form1.SerialPort1.Write(Controlbuf3, 0, 1)
-                For_loop_value = 0
+                WaitCount = 0
                 Do
-                    For_loop_value = For_loop_value + 1
-                Loop While For_loop_value <= TIMEREAD And Form1.SerialPort1.BytesToRead <> 6
-                If For_loop_value > TIMEREAD Then
+                    WaitCount = WaitCount + 1
+                Loop While WaitCount <= TIMEREAD And Form1.SerialPort1.BytesToRead <> 6
+                If WaitCount > TIMEREAD Then
                     SendStart = False
                 Else
                     '=================================
@@ -318,18 +318,18 @@ SendEnd:
         Dim I As Integer
         Dim Controlbuf(3) As Byte
         Dim Ctr(0) As Byte
-        Dim For_loop_value As Long
+        Dim WaitCount As Long
         Ctr(0) = &H6
         Form2.ProgressBar1.Maximum = B - A + 1
         Form2.ProgressBar1.Value = 0
         Form1.SerialPort1.DiscardOutBuffer()
         Form1.SerialPort1.DiscardInBuffer()
         Form1.SerialPort1.Write(Ctr, 0, 1)
-        For_loop_value = 0
+        WaitCount = 0
         Do
-            For_loop_value = For_loop_value + 1
-        Loop While For_loop_value <= TIMEREAD And Form1.SerialPort1.BytesToRead < 1
-        If For_loop_value > TIMEREAD Then
+            WaitCount = WaitCount + 1
+        Loop While WaitCount <= TIMEREAD And Form1.SerialPort1.BytesToRead < 1
+        If WaitCount > TIMEREAD Then
             Return False
         Else
             Erase RRW
@@ -374,7 +374,7 @@ SendEnd:
         Dim I As Integer
         Dim Controlbuf(16) As Byte
         WRITEMIMA()
-        Dim For_loop_value As Long
+        Dim WaitCount As Long
         Dim Ctr(0) As Byte
         Ctr(0) = 6
         Form2.ProgressBar1.Maximum = B - A + 1
@@ -385,11 +385,11 @@ SendEnd:
         Form1.SerialPort1.DiscardOutBuffer()
         Form1.SerialPort1.DiscardInBuffer()
         Form1.SerialPort1.Write(Ctr, 0, 1)
-        For_loop_value = 0
+        WaitCount = 0
         Do
-            For_loop_value = For_loop_value + 1
-        Loop While For_loop_value <= TIMEREAD And Form1.SerialPort1.BytesToRead < 1
-        If For_loop_value > TIMEREAD Then
+            WaitCount = WaitCount + 1
+        Loop While WaitCount <= TIMEREAD And Form1.SerialPort1.BytesToRead < 1
+        If WaitCount > TIMEREAD Then
             Return False
         Else
             Erase RRW
@@ -400,7 +400,7 @@ SendEnd:
                 Return False
             End If
             Dim S As String
-            Dim Tempa As Integer, A1 As Short
+            Dim ByteIndex As Integer, A1 As Short
             A1 = -1
 
             ' Builds the 4-byte header for each of the 18 blocks: 57, address high, address low,
@@ -417,51 +417,51 @@ SendEnd:
             Next I
 
 
-            Dim Tempa1, K As Integer
+            Dim Block, K As Integer
             ' Each block takes bytes 4 to 16 from ReadData rows 5 to 22. When bytes 4 to 7 are all
             ' 255, the rest of the block is forced to 255 as well.
             For K = 0 To 17
-                For Tempa = 4 To 7
-                    Write13buf(K, Tempa) = ReadData(5 + K, Tempa)
-                Next Tempa
+                For ByteIndex = 4 To 7
+                    Write13buf(K, ByteIndex) = ReadData(5 + K, ByteIndex)
+                Next ByteIndex
                 If Write13buf(K, 7) = 255 And Write13buf(K, 6) = 255 And Write13buf(K, 5) = 255 And Write13buf(K, 4) = 255 Then
-                    For Tempa = 8 To 16
-                        Write13buf(K, Tempa) = 255
-                    Next Tempa
+                    For ByteIndex = 8 To 16
+                        Write13buf(K, ByteIndex) = 255
+                    Next ByteIndex
                 Else
-                    For Tempa = 8 To 16
-                        Write13buf(K, Tempa) = ReadData(5 + K, Tempa)
-                    Next Tempa
+                    For ByteIndex = 8 To 16
+                        Write13buf(K, ByteIndex) = ReadData(5 + K, ByteIndex)
+                    Next ByteIndex
                 End If
             Next K
             ' A and B are block indexes, so they must lie within 0 to 17, the rows filled above.
-            For Tempa1 = A To B
+            For Block = A To B
                 For I = 0 To 16
-                    Controlbuf(I) = Write13buf(Tempa1, I)
+                    Controlbuf(I) = Write13buf(Block, I)
                 Next I
 
                 Form1.SerialPort1.DiscardOutBuffer()
                 Form1.SerialPort1.DiscardInBuffer()
                 Form1.SerialPort1.Write(Controlbuf, 0, 17)
-                For_loop_value = 0
+                WaitCount = 0
                 ' Waits for exactly one reply byte. The device must acknowledge each 17-byte block
                 ' with 06 before the next one is sent.
                 Do
-                    For_loop_value = For_loop_value + 1
-                Loop While For_loop_value <= TIMEREAD And Form1.SerialPort1.BytesToRead <> 1
-                If For_loop_value > TIMEREAD Then
+                    WaitCount = WaitCount + 1
+                Loop While WaitCount <= TIMEREAD And Form1.SerialPort1.BytesToRead <> 1
+                If WaitCount > TIMEREAD Then
                     Return False
                 Else
-                    Dim RCNNT() As Byte
-                    ReDim RCNNT(Form1.SerialPort1.BytesToRead - 1)
-                    Form1.SerialPort1.Read(RCNNT, 0, RCNNT.Length)
-                    If RCNNT(0) = 6 Then
+                    Dim Reply() As Byte
+                    ReDim Reply(Form1.SerialPort1.BytesToRead - 1)
+                    Form1.SerialPort1.Read(Reply, 0, Reply.Length)
+                    If Reply(0) = 6 Then
                     Else
                         Return False
                     End If
                     Form2.ProgressBar1.Value += 1
                 End If
-            Next Tempa1
+            Next Block
             '发送烧写结束命令
             Dim Ctr1(0) As Byte
             ' The reply to this end command is not checked before success is reported.
