@@ -20,7 +20,14 @@ Public Class Tests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If Peer IsNot Nothing AndAlso Not Peer.HasExited Then Peer.Kill()
+        If Peer Is Nothing Then Exit Sub
+        ' socat ends by itself once the port is closed, which may fall between the check and the kill.
+        Try
+            If Not Peer.HasExited Then Peer.Kill()
+        Catch ex As ComponentModel.Win32Exception When Peer.HasExited
+        End Try
+        Peer.WaitForExit()
+        Peer = Nothing
     End Sub
 
     ' A fresh main window, shown as the program shows it, set to the radio's port.
